@@ -150,7 +150,10 @@ Public Class SnifferForm
             listeningPort = 0
         End SyncLock
 
-        lv.Items.Clear()
+        SyncLock packetStoreLock
+            packetStore.Clear()
+            lv.VirtualListSize = 0
+        End SyncLock
         txtDetails.Clear()
 
         ' numPort is limited to 1..65535.
