@@ -117,11 +117,11 @@ Public Module PsnParser
             DumpChunkTree(data, root, dbg, 0)
         End If
 
-        ' The summary uses the first tracker line, or "DATA" when no tracker decoded. The split
-        ' expects AppendLine to write CRLF, as on Windows.
+        ' The summary uses the first tracker line, or "DATA" when no tracker decoded. AppendLine
+        ' writes CRLF on Windows and LF under Mono, so the split takes either.
         Dim infoText As String = "DATA"
         Dim firstTrackerLine As String = perTracker.ToString().
-            Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+            Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
         If Not String.IsNullOrWhiteSpace(firstTrackerLine) Then infoText = firstTrackerLine.Trim()
 
         Return New PsnPacket With {

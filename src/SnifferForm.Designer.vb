@@ -360,9 +360,9 @@ Partial Class SnifferForm
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(1047, 682)
+        Me.Controls.Add(Me.lv)
         Me.Controls.Add(Me.Panel1)
         Me.Controls.Add(Me.txtDetails)
-        Me.Controls.Add(Me.lv)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "SnifferForm"
         Me.Text = "PSN Sniffer V1.0"

@@ -161,6 +161,7 @@ Public Class SnifferForm
 
         Try
             psnSniffer = New UdpSniffer(port, "PSN", AddressOf Me.HandlePacket)
+            psnSniffer.JoinMulticast(IPAddress.Parse("236.10.10.10"), If(cmbLocalIp.SelectedItem Is Nothing, Nothing, IPAddress.Parse(cmbLocalIp.SelectedItem.ToString())))
             psnSniffer.Start()
 
             SyncLock statsLock
@@ -208,6 +209,7 @@ Public Class SnifferForm
 
         Try
             psnSniffer = New UdpSniffer(newPort, "PSN", AddressOf Me.HandlePacket)
+            psnSniffer.JoinMulticast(IPAddress.Parse("236.10.10.10"), If(cmbLocalIp.SelectedItem Is Nothing, Nothing, IPAddress.Parse(cmbLocalIp.SelectedItem.ToString())))
             psnSniffer.Start()
 
             SyncLock statsLock
@@ -307,7 +309,7 @@ Public Class SnifferForm
                         ' local clock advanced between two timestamped packets. For example,
                         ' remote +1,000,000 µs (1.000 s) against local 1.002 s gives -2.00 ms. It
                         ' is per interval, not cumulative.
-                        Dim remoteDeltaSec As Double = CDbl(psn.TimestampUs.Value - lastRemoteTsUs.Value) / 1000000.0R
+                        Dim remoteDeltaSec As Double = (CDbl(psn.TimestampUs.Value) - CDbl(lastRemoteTsUs.Value)) / 1000000.0R
                         Dim localDeltaSec As Double = (nowUtc - lastLocalUtc.Value).TotalSeconds
 
                         lastDriftMs = (remoteDeltaSec - localDeltaSec) * 1000.0R
