@@ -67,17 +67,18 @@ Public Module PsnSender
         Dim frameId = 0
         Dim nextInfoMs As Long = 0
         Console.WriteLine($"Sending PSN to {address}:{port} (Ctrl+C stops)")
+        ' Unconnected, so an ICMP "port unreachable" while nothing listens yet does not stop it.
+        Dim target As New Net.IPEndPoint(Net.IPAddress.Parse(address), port)
         Using udp As New UdpClient()
-            udp.Connect(address, port)
             Do
                 Dim us = CULng(clock.ElapsedTicks * 1000000L \ Stopwatch.Frequency)
                 If clock.ElapsedMilliseconds >= nextInfoMs Then
                     Dim info = InfoPacket(us, frameId, "PSN stand-in", TrackerNames)
-                    udp.Send(info, info.Length)
+                    udp.Send(info, info.Length, target)
                     nextInfoMs += 1000
                 End If
                 Dim data = DataPacket(us, frameId, TrackerNames.Length)
-                udp.Send(data, data.Length)
+                udp.Send(data, data.Length, target)
                 frameId = (frameId + 1) And 255
                 Threading.Thread.Sleep(33)
             Loop
