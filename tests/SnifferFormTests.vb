@@ -62,7 +62,7 @@ Public Class SnifferFormTests
 
     Private Sub StartSniffing(Optional onPort As Integer = Port)
         Ctl(Of NumericUpDown)("numPort").Value = onPort
-        Ctl(Of Button)("btnStart").PerformClick()
+        Assert.Equal(0, ClickThroughMessageBox("btnStart"))
     End Sub
 
     ''' <summary>
