@@ -2,8 +2,6 @@
 ' It encodes PSN_INFO and PSN_DATA packets in the chunk layout that src/PsnParser.vb reads and
 ' sends them by UDP until stopped: INFO about once a second, DATA at a steady rate.
 '   usage: mono PsnSender.exe [address] [port]      (127.0.0.1 and 56565 by default)
-Imports System.Net.Sockets
-Imports System.Text
 
 Public Module PsnSender
 

@@ -1,6 +1,3 @@
-Imports psnSniffer
-Imports PsnSender.PsnSender
-
 Public Class PsnParserTests
 
     <Fact>

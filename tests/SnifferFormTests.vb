@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Text.RegularExpressions
-Imports psnSniffer
-Imports PsnSender.PsnSender
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -60,8 +55,8 @@ Public Class SnifferFormTests
         Assert.Equal(expected, Text(name))
     End Sub
 
-    Private Sub StartSniffing(Optional onPort As Integer = Port)
-        Ctl(Of NumericUpDown)("numPort").Value = onPort
+    Private Sub StartSniffing()
+        Ctl(Of NumericUpDown)("numPort").Value = Port
         Assert.Equal(0, ClickThroughMessageBox("btnStart"))
     End Sub
 
