@@ -719,16 +719,16 @@ Public Class SnifferForm
             ' The timestamp field begins with an apostrophe. Anything reading the file back must
             ' strip it.
             Dim tsText = "'" & r.Time
-            ' Only Info is always quoted, with its quotes doubled. The other fields are written as
-            ' they are.
+            ' Info is always quoted, with its quotes doubled, and System is quoted when it needs to
+            ' be. The other fields are written as they are, numbers in the invariant culture.
             sb.AppendLine($"{tsText}," &
                       $"{r.SenderIp}," &
                       $"{r.SenderPort}," &
                       $"{r.Type}," &
                       $"{(If(r.FrameId.HasValue, r.FrameId.Value.ToString(), ""))}," &
                       $"{(If(r.TrackerCount.HasValue, r.TrackerCount.Value.ToString(), ""))}," &
-                      $"{(If(r.Valid.HasValue, r.Valid.Value.ToString("0.###"), ""))}," &
-                      $"{r.SystemName}," &
+                      $"{(If(r.Valid.HasValue, r.Valid.Value.ToString("0.###", CultureInfo.InvariantCulture), ""))}," &
+                      $"{CsvEsc(r.SystemName)}," &
                       $"{r.VersionText}," &
                       $"""{r.Info.Replace("""", """""")}""")
         Next

@@ -47,24 +47,25 @@ Public Class UdpSniffer
 
         ThreadPool.QueueUserWorkItem(
         Sub()
-            Try
-                Dim remote As IPEndPoint
-                While Not token.IsCancellationRequested
+            Dim remote As IPEndPoint
+            While Not token.IsCancellationRequested
+                Try
                     remote = New IPEndPoint(IPAddress.Any, 0)
                     ' Receive blocks until a datagram arrives, so cancelling the token alone
-                    ' cannot end the loop. Dispose closes the socket, which makes Receive throw,
-                    ' and the Catch blocks below absorb that. The callback runs on a thread-pool
-                    ' thread, not the UI thread.
+                    ' cannot end the loop. Dispose cancels the token and closes the socket, which
+                    ' makes Receive throw, and the Catch blocks below absorb that. Any other
+                    ' failure, of the socket or the callback, loses only that datagram. The
+                    ' callback runs on a thread-pool thread, not the UI thread.
                     Dim bytes = client.Receive(remote)
                     callback(protoName, remote, bytes)
-                End While
-            Catch ex As ObjectDisposedException
+                Catch ex As ObjectDisposedException
+                    Exit While
+                Catch ex As SocketException
 
-            Catch ex As SocketException
+                Catch
 
-            Catch
-
-            End Try
+                End Try
+            End While
         End Sub)
     End Sub
 
@@ -77,16 +78,23 @@ Public Class UdpSniffer
                                    SocketType.Dgram,
                                    ProtocolType.Udp)
         ' Address reuse must be set before Bind so other listeners can share this port.
-        baseSock.SetSocketOption(SocketOptionLevel.Socket,
-                                 SocketOptionName.ReuseAddress, True)
-        baseSock.ExclusiveAddressUse = False
+        Try
+            baseSock.SetSocketOption(SocketOptionLevel.Socket,
+                                     SocketOptionName.ReuseAddress, True)
+            baseSock.ExclusiveAddressUse = False
 
-        Dim localEP As New IPEndPoint(IPAddress.Any, port)
-        baseSock.Bind(localEP)
+            Dim localEP As New IPEndPoint(IPAddress.Any, port)
+            baseSock.Bind(localEP)
+        Catch
+            baseSock.Close()
+            Throw
+        End Try
 
-        client = New UdpClient() With {
-            .Client = baseSock
-        }
+        ' The parameterless UdpClient makes a socket of its own, closed here before the bound one
+        ' takes its place.
+        client = New UdpClient()
+        client.Client.Close()
+        client.Client = baseSock
     End Sub
 
     'Stop sniffer

@@ -253,13 +253,20 @@ Public Class SnifferFormTests
     <Fact>
     Public Sub Job11_SaveLogCsvWritesAHeaderAndOneLineARow()
         StartSniffing()
-        SendData(5)
+        SendData(5, 3000000UL)
         Send(New Byte() {1})
-        Dim lines = Save("btnSaveCSV", "PSN_Log_*.csv")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim lines As String()
+        Try
+            lines = Save("btnSaveCSV", "PSN_Log_*.csv")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal(3, lines.Length)
         Assert.Equal("timestamp,senderIp,senderPort,type,frame,trackerCount,valid,systemName,version,info", lines(0))
         Assert.Matches("^'\S+ \S+,127\.0\.0\.1,\d+,RAW,,,,,,""UDP 1 bytes \(not PSN\?\)""$", lines(1))
-        Assert.Matches("^'\S+ \S+,127\.0\.0\.1,\d+,DATA,5,2,1,,2\.3,"".*\(id=0\)[^""]*""$", lines(2))
+        Assert.Matches("^'\S+ \S+,127\.0\.0\.1,\d+,DATA,5,2,0\.2,,2\.3,"".*\(id=0\)[^""]*""$", lines(2))
     End Sub
 
     <Fact>
