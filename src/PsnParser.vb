@@ -225,19 +225,18 @@ Public Module PsnParser
         End If
 
         Dim ts = ReadU64LE(data, i) : i += 8
-        Dim ver1 = data(i) : i += 1
-        Dim ver2 = data(i) : i += 1
+        Dim versionMajor = data(i) : i += 1
+        Dim versionMinor = data(i) : i += 1
         Dim frame As Integer = data(i) : i += 1
         Dim pif As Integer = data(i) : i += 1
 
-        Dim s = $"Header: ts={ts}µs  ver={ver1}.{ver2}  frame={frame}  packetsInFrame={pif}"
         Return New HeaderInfo With {
-            .Text = s,
+            .Text = $"Header: ts={ts}µs  ver={versionMajor}.{versionMinor}  frame={frame}  packetsInFrame={pif}",
             .FrameId = frame,
             .PacketsInFrame = pif,
             .TimestampUs = ts,
-            .VersionMajor = CInt(ver1),
-            .VersionMinor = CInt(ver2)
+            .VersionMajor = versionMajor,
+            .VersionMinor = versionMinor
         }
     End Function
 
@@ -305,7 +304,7 @@ Public Module PsnParser
             .FrameId = frameId,
             .PacketsInFrame = packetsInFrame,
             .TrackerCount = 0,
-            .LastValid = New Single?(),
+            .LastValid = Nothing,
             .SystemName = systemName,
             .TimestampUs = tsUs,
             .VersionMajor = vmaj,
@@ -335,21 +334,21 @@ Public Module PsnParser
         offset += 4
 
         Dim id As UShort = CUShort(raw And &HFFFFUI)
-        Dim sizeWords As Integer = CInt((raw >> 16) And &H7FFFUI)
+        Dim dataLen As Integer = CInt((raw >> 16) And &H7FFFUI)
         Dim hasSub As Boolean = ((raw >> 31) And 1UI) = 1UI
 
-        If sizeWords < 0 Then Return False
+        If dataLen < 0 Then Return False
         ' The data is checked only against the whole buffer, not against the enclosing chunk.
-        If offset + sizeWords > buf.Length Then Return False
+        If offset + dataLen > buf.Length Then Return False
 
         chunkOut = New Chunk With {
             .Id = id,
-            .DataLen = sizeWords,
+            .DataLen = dataLen,
             .HasSubchunks = hasSub,
             .DataOffset = offset
         }
 
-        offset += sizeWords
+        offset += dataLen
         Return True
     End Function
 
