@@ -83,9 +83,6 @@ Public Class SnifferForm
         AddHandler lv.SelectedIndexChanged, AddressOf OnSelectedPacket
 
         UpdateTopBar()
-
-        Dim desktop As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
-        Dim shortcutPath As String = Path.Combine(desktop, "psnSniffer.lnk")
     End Sub
 
     Private Sub lv_RetrieveVirtualItem(sender As Object, e As RetrieveVirtualItemEventArgs) Handles lv.RetrieveVirtualItem
@@ -270,7 +267,6 @@ Public Class SnifferForm
         ' Arrival time is taken before parsing. The list shows when the packet came in, not when
         ' the UI thread got to it.
         Dim nowStr = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
-        Dim srcTxt As String = $"{remote.Address}:{remote.Port}"
 
         Dim psn = PsnParser.TryParse(data)
 
