@@ -69,7 +69,7 @@ Public Class UdpSniffer
         End Sub)
     End Sub
 
-    'Ensure client is created before if not, do so now
+    'Create and bind the client if it does not exist yet
 
     Private Sub EnsureClientCreated()
         If client IsNot Nothing Then Exit Sub
