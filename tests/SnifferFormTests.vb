@@ -128,7 +128,7 @@ Public Class SnifferFormTests
     End Function
 
     <Fact>
-    Public Sub Job01_WindowOpensIdleAndListsThisMachinesIPv4Addresses()
+    Public Sub WindowOpensIdleAndListsThisMachinesIPv4Addresses()
         Assert.True(form.Visible)
         Assert.Equal("Sniffing: -", Text("lblListening"))
         For Each item In Ctl(Of ComboBox)("cmbLocalIp").Items
@@ -145,7 +145,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job02_StartJoinsThePsnGroupAndListensOnTheChosenPort()
+    Public Sub StartJoinsThePsnGroupAndListensOnTheChosenPort()
         StartSniffing()
         AssertBar("lblListening", $"Sniffing: UDP {Port}")
         Assert.False(Ctl(Of Button)("btnStart").Enabled)
@@ -153,7 +153,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job03_DataPacketsGetRowsAndFillTheBar()
+    Public Sub DataPacketsGetRowsAndFillTheBar()
         StartSniffing()
         SendData(10, 1000000UL)
         SendData(12, 1033333UL)
@@ -171,7 +171,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job04_InfoPacketsNameTheSystemAndLaterTrackers()
+    Public Sub InfoPacketsNameTheSystemAndLaterTrackers()
         StartSniffing()
         Send(InfoPacket(1000000UL, 0, "Stage Rig", {"Lead", "Spot"}))
         Assert.Equal("INFO", Row(0, 2))
@@ -182,7 +182,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job05_OtherDatagramsGetARawRowWithAHexDump()
+    Public Sub OtherDatagramsGetARawRowWithAHexDump()
         StartSniffing()
         Send(New Byte() {&H68, &H69, 0})
         Assert.Equal("RAW", Row(0, 2))
@@ -193,7 +193,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job06_SelectingARowShowsThatRowsDetails()
+    Public Sub SelectingARowShowsThatRowsDetails()
         StartSniffing()
         SendData(7)
         Send(New Byte() {1})
@@ -203,7 +203,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job07_ChangingThePortWhileSniffingRebinds()
+    Public Sub ChangingThePortWhileSniffingRebinds()
         StartSniffing()
         Ctl(Of NumericUpDown)("numPort").Value = Port + 1
         AssertBar("lblListening", $"Sniffing: UDP {Port + 1}")
@@ -212,7 +212,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job08_StopAndClosingReleaseThePort()
+    Public Sub StopAndClosingReleaseThePort()
         StartSniffing()
         Assert.False(CanBind(Port))
         Ctl(Of Button)("btnStop").PerformClick()
@@ -225,7 +225,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job09_ClearEmptiesTheListAndStatsWhileSniffingGoesOn()
+    Public Sub ClearEmptiesTheListAndStatsWhileSniffingGoesOn()
         StartSniffing()
         SendData(10)
         SendData(12)
@@ -239,7 +239,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job10_SaveLogTxtWritesStatsThenEveryRowWithItsDetails()
+    Public Sub SaveLogTxtWritesStatsThenEveryRowWithItsDetails()
         StartSniffing()
         SendData(5)
         AssertBar("lblFrame", "Frame: 5")
@@ -251,7 +251,7 @@ Public Class SnifferFormTests
     End Sub
 
     <Fact>
-    Public Sub Job11_SaveLogCsvWritesAHeaderAndOneLineARow()
+    Public Sub SaveLogCsvWritesAHeaderAndOneLineARow()
         StartSniffing()
         SendData(5, 3000000UL)
         Send(New Byte() {1})
